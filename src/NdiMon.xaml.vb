@@ -14,7 +14,9 @@ Partial Public Class NdiMonClass
     Private Declare Unicode Function GetPrivateProfileString Lib "kernel32" Alias "GetPrivateProfileStringW" (ByVal lpAppName As String, ByVal lpKeyName As String, ByVal lpDefault As String, ByVal lpReturnedString As String, ByVal nSize As Integer, ByVal lpFileName As String) As Integer
     Private Declare Unicode Function WritePrivateProfileString Lib "kernel32" Alias "WritePrivateProfileStringW" (ByVal lpAppName As String, ByVal lpKeyName As String, ByVal lpString As String, ByVal lpFileName As String) As Integer
 
-    <DllImport("user32.dll")> Private Shared Function GetWindowLong(ByVal hWnd As IntPtr, ByVal nIndex As Integer) As Int32
+    <DllImport("user32.dll")> Friend Shared Function GetWindowLong(ByVal hWnd As IntPtr, ByVal nIndex As Integer) As Int32
+    End Function
+    <DllImport("user32.dll")> Friend Shared Function SetWindowLong(ByVal hWnd As IntPtr, ByVal nIndex As Integer, ByVal dwNewLong As Int32) As Int32
     End Function
 
     Private iniPath As String, ndiSourceName As String, appLanguage As String, progressDots As String
@@ -33,7 +35,7 @@ Partial Public Class NdiMonClass
     Private autoRunKey As RegistryKey = Registry.CurrentUser.OpenSubKey("SOFTWARE\Microsoft\Windows\CurrentVersion\Run", True)
     Private isClosing As Boolean = False
     Private sourceFinder As NDI.Finder = New NDI.Finder(True, Nothing, Nothing)
-    Private refreshThread As Threading.Thread = Nothing
+    Private refreshThread As System.Threading.Thread = Nothing
 
     ''' <summary>
     ''' Keys match the INI key names; an entry here overrides the INI value for this run.
@@ -110,6 +112,7 @@ Partial Public Class NdiMonClass
     ''' </summary>
     Private Sub NdiMon_Loaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
         '= = = = = = = = = = = = = = = = = = =
+        AddHandler SystemEvents.DisplaySettingsChanged, AddressOf SystemEvents_DisplaySettingsChanged
         'retrieving args from dictionary
         If Not ArgDic.TryGetValue("Language", appLanguage) Then appLanguage = ReadIniData(iniPath, "Settings", "Language")
         If appLanguage = "Romanian" Then
@@ -224,7 +227,7 @@ Partial Public Class NdiMonClass
         If Val(argAppMinimized) <> 0 Then ControlWindow.WindowState = WindowState.Minimized
         'http://stackoverflow.com/questions/1106943/how-can-i-hide-the-form-when-it-starts-in-c
 
-        refreshThread = New Threading.Thread(AddressOf SourceRefreshLoop) With {.IsBackground = True, .Name = "SourceRefreshThread"}
+        refreshThread = New System.Threading.Thread(AddressOf SourceRefreshLoop) With {.IsBackground = True, .Name = "SourceRefreshThread"}
         refreshThread.Start()
 
     End Sub
@@ -234,7 +237,7 @@ Partial Public Class NdiMonClass
     ''' </summary>
     Private Sub SourceRefreshLoop()
         Do While Not isClosing
-            Threading.Thread.Sleep(500)
+            System.Threading.Thread.Sleep(500)
             Me.Dispatcher.Invoke(Function()
                                      ' Auto-selection runs only while nothing is selected and
                                      ' Disconnect was not pressed. With no saved name it takes the
@@ -399,7 +402,7 @@ Partial Public Class NdiMonClass
     End Sub
     Private Sub NdiVolSld_ValueChanged(ByVal sender As System.Object, ByVal e As System.Windows.RoutedPropertyChangedEventArgs(Of Double))
         '= = = = = = = = = = = = = = = = = = =
-        ndiViewer.AudioMediaElement.Volume = NdiVolSld.Value
+        ndiViewer.AudioMediaElement.Volume = NdiVolSld.Value / 100
     End Sub
     Public Sub VideoInit()
         '= = = = = = = = = = = = = = = = = = =
