@@ -2,6 +2,7 @@ Option Strict On
 Option Explicit On
 
 
+Namespace My
 <Global.System.CodeDom.Compiler.GeneratedCodeAttribute("Microsoft.VisualStudio.Editors.SettingsDesigner.SettingsSingleFileGenerator", "14.0.0.0"),  _
  Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
 Partial Friend NotInheritable Class MySettings
@@ -15,3 +16,4 @@ Partial Friend NotInheritable Class MySettings
         End Get
     End Property
 End Class
+End Namespace
