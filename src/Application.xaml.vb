@@ -22,7 +22,7 @@ Public Class Application
         ' Index 0 is the program path, so pairs start at 1; with "-x 1 -y", "-x" maps to "1" and
         ' the unpaired "-y" is dropped.
         For i = 1 To args.Length - 2 Step 2
-            NdiMonClass.ArgDic.Add(args(i), args(i + 1))
+            NdiMonClass.ArgDic(args(i)) = args(i + 1)
         Next
         app.Run()
     End Sub

@@ -141,7 +141,7 @@ Partial Public Class NdiMonClass
         Dim argAppLeft As String = "", argAppTop As String = ""
         If Not ArgDic.TryGetValue("AppLeft", argAppLeft) Then argAppLeft = ReadIniData(iniPath, "Settings", "AppLeft")
         If Not ArgDic.TryGetValue("AppTop", argAppTop) Then argAppTop = ReadIniData(iniPath, "Settings", "AppTop")
-        Dim AppRect As Point = New Point(argAppLeft, argAppTop)
+        Dim AppRect As Point = New Point(Val(argAppLeft), Val(argAppTop))
         'check appleft & top
         Dim wasDrawn As Boolean = False
         ' The saved position is kept only if, on some screen's working area, a point 100 units
@@ -452,16 +452,16 @@ Partial Public Class NdiMonClass
         ' The custom row is read from arguments or the INI file each time this runs, so a rerun
         ' replaces custom geometry that has not been saved yet.
         If Not ArgDic.TryGetValue("DisplayWidth", argDisplayWidth) Then argDisplayWidth = ReadIniData(iniPath, "Settings", "DisplayWidth")
-        MonTab(MaxMon, 0) = argDisplayWidth
+        MonTab(MaxMon, 0) = Val(argDisplayWidth)
         Dim argDisplayHeight As String = ""
         If Not ArgDic.TryGetValue("DisplayHeight", argDisplayHeight) Then argDisplayHeight = ReadIniData(iniPath, "Settings", "DisplayHeight")
-        MonTab(MaxMon, 1) = argDisplayHeight
+        MonTab(MaxMon, 1) = Val(argDisplayHeight)
         Dim argDisplayLeft As String = ""
         If Not ArgDic.TryGetValue("DisplayLeft", argDisplayLeft) Then argDisplayLeft = ReadIniData(iniPath, "Settings", "DisplayLeft")
-        MonTab(MaxMon, 2) = argDisplayLeft
+        MonTab(MaxMon, 2) = Val(argDisplayLeft)
         Dim argDisplayTop As String = ""
         If Not ArgDic.TryGetValue("DisplayTop", argDisplayTop) Then argDisplayTop = ReadIniData(iniPath, "Settings", "DisplayTop")
-        MonTab(MaxMon, 3) = argDisplayTop
+        MonTab(MaxMon, 3) = Val(argDisplayTop)
 
         'display selection
         Dim argDisplayScreen As String = ""

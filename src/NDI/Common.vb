@@ -9,11 +9,11 @@ Namespace NDI
 ''' </summary>
 <SuppressUnmanagedCodeSecurity()> Public NotInheritable Class Common
     <DllImportAttribute("Processing.NDI.Lib.x86.dll", EntryPoint:="NDIlib_initialize", ExactSpelling:=True, CallingConvention:=CallingConvention.Cdecl)>
-    Private Shared Function NDIlib_initialize_x86() As Boolean
+    Private Shared Function NDIlib_initialize_x86() As <MarshalAs(UnmanagedType.U1)> Boolean
     End Function
 
     <DllImportAttribute("Processing.NDI.Lib.x64.dll", EntryPoint:="NDIlib_initialize", ExactSpelling:=True, CallingConvention:=CallingConvention.Cdecl)>
-    Private Shared Function NDIlib_initialize_x64() As Boolean
+    Private Shared Function NDIlib_initialize_x64() As <MarshalAs(UnmanagedType.U1)> Boolean
     End Function
 
     <DllImportAttribute("Processing.NDI.Lib.x86.dll", EntryPoint:="NDIlib_destroy", ExactSpelling:=True, CallingConvention:=CallingConvention.Cdecl)>
@@ -25,11 +25,11 @@ Namespace NDI
     End Sub
 
     <DllImportAttribute("Processing.NDI.Lib.x86.dll", EntryPoint:="NDIlib_is_supported_CPU", ExactSpelling:=True, CallingConvention:=CallingConvention.Cdecl)>
-    Private Shared Function NDIlib_is_supported_CPU_x86() As Boolean
+    Private Shared Function NDIlib_is_supported_CPU_x86() As <MarshalAs(UnmanagedType.U1)> Boolean
     End Function
 
     <DllImportAttribute("Processing.NDI.Lib.x64.dll", EntryPoint:="NDIlib_is_supported_CPU", ExactSpelling:=True, CallingConvention:=CallingConvention.Cdecl)>
-    Private Shared Function NDIlib_is_supported_CPU_x64() As Boolean
+    Private Shared Function NDIlib_is_supported_CPU_x64() As <MarshalAs(UnmanagedType.U1)> Boolean
     End Function
 
     Private Sub New()
