@@ -58,13 +58,13 @@ Partial Public Class NdiMonClass
     End Sub
     Public Function ReadIniData(ByVal FileName As String, ByVal Section As String, ByVal Key As String) As String
         ' Values longer than the 1023 characters that fit this buffer come back cut short.
-        Dim RetVal As String, nLetVal As Integer, sLetDat As String = Space$(1024)
+        Dim RetVal As String, nCopied As Integer, sBuffer As String = Space$(1024)
 
-        nLetVal = GetPrivateProfileString(Section, Key, "", sLetDat, sLetDat.Length, FileName)
+        nCopied = GetPrivateProfileString(Section, Key, "", sBuffer, sBuffer.Length, FileName)
         ' A missing key yields the empty default, so zero characters are copied and "" is
         ' returned.
-        If nLetVal > 0 Then
-            RetVal = sLetDat.Substring(0, nLetVal)
+        If nCopied > 0 Then
+            RetVal = sBuffer.Substring(0, nCopied)
         Else
             RetVal = ""
         End If
