@@ -31,7 +31,7 @@ Partial Public Class NdiMonClass
     ''' Row 1 is the primary screen, then come the other screens, and row MaxMon is the Custom
     ''' entry, so the table fits the custom row plus at most nine screens.
     ''' </summary>
-    Public MonTab(10, 3) As Double, MaxMon As Integer, Seconds As Integer
+    Public MonTab(10, 3) As Double, MaxMon As Integer, ConnectingTicks As Integer
     Private autoRunKey As RegistryKey = Registry.CurrentUser.OpenSubKey("SOFTWARE\Microsoft\Windows\CurrentVersion\Run", True)
     Private isClosing As Boolean = False
     Private sourceFinder As NDI.Finder = New NDI.Finder(True, Nothing, Nothing)
@@ -104,7 +104,7 @@ Partial Public Class NdiMonClass
         GuidelinesCombo.Items.Add("1:1 Square")
         ''===========================================================
         NdiRegBut.Visibility = Visibility.Collapsed
-        Seconds = 0
+        ConnectingTicks = 0
 
     End Sub
     ''' <summary>
@@ -285,16 +285,16 @@ Partial Public Class NdiMonClass
 
                                          ' Counts ticks spent connecting; after 30 ticks, about 15
                                          ' seconds at 500 ms each, the plugin registration button
-                                         ' appears. Once video has shown, Seconds stays -1, so the
-                                         ' button does not come back for the rest of the session.
-                                         If Seconds > -1 And Seconds < 30 Then Seconds += 1
-                                         If Seconds = 30 Then
+                                         ' appears. Once video has shown, ConnectingTicks stays -1, so
+                                         ' the button does not come back for the rest of the session.
+                                         If ConnectingTicks > -1 And ConnectingTicks < 30 Then ConnectingTicks += 1
+                                         If ConnectingTicks = 30 Then
                                              NdiRegBut.Visibility = Visibility.Visible
                                          End If
                                      Else
                                          SourceNameLbl.Text = NdiSourcesList.SelectedItem.SourceName
                                          NdiRegBut.Visibility = Visibility.Collapsed
-                                         Seconds = -1
+                                         ConnectingTicks = -1
                                      End If
                                      Return Nothing
                                  End Function)
