@@ -141,22 +141,22 @@ Partial Public Class NdiMonClass
         Dim argAppLeft As String = "", argAppTop As String = ""
         If Not ArgDic.TryGetValue("AppLeft", argAppLeft) Then argAppLeft = ReadIniData(iniPath, "Settings", "AppLeft")
         If Not ArgDic.TryGetValue("AppTop", argAppTop) Then argAppTop = ReadIniData(iniPath, "Settings", "AppTop")
-        Dim AppRect As Point = New Point(Val(argAppLeft), Val(argAppTop))
+        Dim appPosition As New Point(Val(argAppLeft), Val(argAppTop))
         'check appleft & top
-        Dim wasDrawn As Boolean = False
+        Dim isOnScreen As Boolean = False
         ' The saved position is kept only if, on some screen's working area, a point 100 units
         ' right of the left edge lies inside horizontally and the top plus 100 fits vertically;
         ' otherwise the window goes to 0,0. Example: Left -50 on a screen spanning 0 to 1920
         ' passes, since 50 > 0.
         For Each s As System.Windows.Forms.Screen In System.Windows.Forms.Screen.AllScreens
-            If AppRect.X + 100 > s.WorkingArea.Left And AppRect.X + 100 < s.WorkingArea.Right _
-            And AppRect.Y >= s.WorkingArea.Top And AppRect.Y + 100 < s.WorkingArea.Bottom Then
-                wasDrawn = True
+            If appPosition.X + 100 > s.WorkingArea.Left And appPosition.X + 100 < s.WorkingArea.Right _
+            And appPosition.Y >= s.WorkingArea.Top And appPosition.Y + 100 < s.WorkingArea.Bottom Then
+                isOnScreen = True
             End If
         Next
-        If wasDrawn Then
-            ControlWindow.Left = AppRect.X
-            ControlWindow.Top = AppRect.Y
+        If isOnScreen Then
+            ControlWindow.Left = appPosition.X
+            ControlWindow.Top = appPosition.Y
         Else
             ControlWindow.Left = 0
             ControlWindow.Top = 0
