@@ -39,9 +39,9 @@ Namespace NDI
     ''' <summary>
     ''' All three equal Long.MaxValue, the library's sentinel meaning "no real value supplied".
     ''' </summary>
-    Public Shared NDIlib_send_timecode_synthesize As Long = &H7FFFFFFFFFFFFFFFL
-    Public Shared send_timecode_synthesize As Long = &H7FFFFFFFFFFFFFFFL
-    Public Shared recv_timestamp_undefined As Long = &H7FFFFFFFFFFFFFFFL
+    Public Shared NDIlib_send_timecode_synthesize As Long = Long.MaxValue
+    Public Shared send_timecode_synthesize As Long = Long.MaxValue
+    Public Shared recv_timestamp_undefined As Long = Long.MaxValue
 
     Public Shared Function NDIlib_initialize() As Boolean
         ' IntPtr.Size is 8 only in a 64-bit process.
@@ -93,7 +93,7 @@ Namespace NDI
     Public Shared Function Utf8ToString(nativeUtf8 As IntPtr, Optional length? As UInteger = Nothing) As String
         Dim len As UInteger = 0
         If length.HasValue Then
-            len = CType(length, UInteger)
+            len = length.Value
         Else
             ' Without a length the text must be zero-terminated; bytes are counted up to, not
             ' including, the first zero.
